@@ -1,0 +1,62 @@
+Imports Microsoft.Win32
+
+Public Class StartTests
+    Inherits UserStateTest
+
+    <Fact>
+    Public Sub Job1_StartOpensTheSavedServersLoginPageAsTheDesktopClient()
+        Dim form = ShowMainForm()
+
+        Dim request As Net.HttpListenerRequest = Server.Requests.Single()
+        Assert.Equal("/Pages/Agent/Login.aspx", request.Url.AbsolutePath)
+        Assert.EndsWith(" SupportChatAgentDesktop/1.0", request.UserAgent)
+        Assert.True(form.Visible)
+        Assert.True(Field(Of NotifyIcon)(form, "TrayIcon").Visible)
+        Assert.True(Directory.Exists(Path.Combine(LocalData, "SupportChatAgent", "WebView2")))
+        WaitUntil(Function() Page(form).DocumentTitle = "Page /Pages/Agent/Login.aspx")
+    End Sub
+
+    <Fact>
+    Public Sub Job2_WithoutTheRuntimeThePromptOpensAndAvslutaEndsIt()
+        Dim shownPrompt As WebView2PrereqForm = Nothing
+        Dim clicker As New Timer With {.Interval = 100, .Enabled = True}
+        AddHandler clicker.Tick,
+            Sub()
+                shownPrompt = Application.OpenForms.OfType(Of WebView2PrereqForm)().FirstOrDefault()
+                shownPrompt?.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Avsluta").PerformClick()
+            End Sub
+        Environment.SetEnvironmentVariable("WEBVIEW2_STANDIN_MISSING", "1")
+        Try
+            Assert.False(WebView2Check.EnsureRuntime())
+        Finally
+            Environment.SetEnvironmentVariable("WEBVIEW2_STANDIN_MISSING", Nothing)
+            clicker.Dispose()
+        End Try
+        Assert.NotNull(shownPrompt)
+
+        Dim unsigned = Path.Combine(LocalData, "MicrosoftEdgeWebview2Setup.exe")
+        File.WriteAllBytes(unsigned, {77, 90, 0, 0})
+        Assert.False(WebView2Check.IsSignedByMicrosoft(unsigned))
+    End Sub
+
+    <Fact>
+    Public Sub AppSettings_GivesLocalhostUntilAnAddressIsSaved()
+        Using key = Registry.CurrentUser.CreateSubKey(SettingsKey)
+            key.DeleteValue("ServerUrl", False)
+        End Using
+        Assert.Equal("http://localhost", AppSettings.GetServerUrl())
+
+        AppSettings.SetServerUrl("https://chat.example.test/")
+        Assert.Equal("https://chat.example.test/", AppSettings.GetServerUrl())
+    End Sub
+
+    <Fact>
+    Public Sub Autostart_TurnsTheRunEntryOnAndOff()
+        AutostartHelper.SetEnabled(True)
+        Assert.True(AutostartHelper.IsEnabled())
+        Assert.Equal("""" & Application.ExecutablePath & """", Registry.CurrentUser.OpenSubKey(RunKey).GetValue("SupportChatAgent"))
+
+        AutostartHelper.SetEnabled(False)
+        Assert.False(AutostartHelper.IsEnabled())
+    End Sub
+End Class
