@@ -20,6 +20,11 @@ Public Class MainForm
     ''' Keeps the minimize-to-tray balloon to once per run.
     ''' </summary>
     Private _hasShownTrayHint As Boolean = False
+    ''' <summary>
+    ''' Set while the tray brings the window back: the Resize that Show raises may still report the
+    ''' window as minimized, and must not hide it again.
+    ''' </summary>
+    Private _isOpening As Boolean = False
 
     Public Sub New()
         Text = "Support Chat - Agent"
@@ -244,8 +249,10 @@ Public Class MainForm
     Private Sub TrayOpen_Click(sender As Object, e As EventArgs)
         ' Minimizing hides the form, so it must be shown again; restoring WindowState alone would
         ' leave it invisible.
+        _isOpening = True
         Show()
         WindowState = FormWindowState.Normal
+        _isOpening = False
         Activate()
     End Sub
 
@@ -272,7 +279,7 @@ Public Class MainForm
     End Sub
 
     Private Sub MainForm_Resize(sender As Object, e As EventArgs)
-        If WindowState = FormWindowState.Minimized Then
+        If WindowState = FormWindowState.Minimized AndAlso Not _isOpening Then
             ' Hiding removes the window from the taskbar, leaving the tray icon as the way back.
             [Hide]()
             If Not _hasShownTrayHint Then

@@ -30,6 +30,7 @@ Public MustInherit Class UserStateTest
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+            If TypeOf f Is MainForm Then Field(Of NotifyIcon)(f, "TrayIcon").Dispose()
             f.Dispose()
         Next
         Server.Dispose()
