@@ -30,10 +30,13 @@ Public MustInherit Class UserStateTest
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each f In Application.OpenForms.Cast(Of Form)().ToList()
-            If TypeOf f Is MainForm Then Field(Of NotifyIcon)(f, "TrayIcon").Dispose()
+            If TypeOf f Is MainForm Then Tray(DirectCast(f, MainForm)).Dispose()
             f.Dispose()
         Next
         Server.Dispose()
+        ' Lets the fetches still under way end before their cache folder goes.
+        Dim settle = Stopwatch.StartNew()
+        WaitUntil(Function() settle.ElapsedMilliseconds > 300)
         Restore(SettingsKey, "ServerUrl", _serverUrl)
         Restore(RunKey, "SupportChatAgent", _runEntry)
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", _dataHome)
@@ -68,6 +71,10 @@ Public MustInherit Class UserStateTest
     ''' <summary>Reads one of the form's own fields, such as its TrayIcon or WebView.</summary>
     Protected Shared Function Field(Of T)(owner As Object, name As String) As T
         Return DirectCast(owner.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(owner), T)
+    End Function
+
+    Protected Shared Function Tray(form As MainForm) As NotifyIcon
+        Return Field(Of NotifyIcon)(form, "TrayIcon")
     End Function
 
     Protected Shared Function Page(form As MainForm) As CoreWebView2
