@@ -59,4 +59,32 @@ Public Class StartTests
         AutostartHelper.SetEnabled(False)
         Assert.False(AutostartHelper.IsEnabled())
     End Sub
+
+    <Fact>
+    Public Sub Job13_AnErrorOnTheUiThreadIsReportedAndTheProgramKeepsRunning()
+        AppSettings.SetServerUrl(Server.Url)
+        Dim report As String = Nothing
+        Dim user As New Timer With {.Interval = 100, .Enabled = True}
+        AddHandler user.Tick,
+            Sub()
+                Dim main = Application.OpenForms.OfType(Of MainForm)().FirstOrDefault()
+                Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot main)
+                If main Is Nothing Then Return
+                If report Is Nothing AndAlso box Is Nothing Then
+                    ' The window's next paint fails once.
+                    AddHandler main.Paint, Sub() If report Is Nothing Then Throw New InvalidOperationException("Testfel")
+                    main.Invalidate()
+                ElseIf box IsNot Nothing Then
+                    report = Field(Of String)(box, "msgbox_text")
+                    box.Close()
+                Else
+                    Tray(main).ContextMenuStrip.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Avsluta").PerformClick()
+                End If
+            End Sub
+
+        Program.Main()
+        user.Dispose()
+        Assert.StartsWith("Ett oväntat fel uppstod:", report)
+        Assert.EndsWith("Testfel", report)
+    End Sub
 End Class
