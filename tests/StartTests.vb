@@ -63,22 +63,24 @@ Public Class StartTests
     <Fact>
     Public Sub Job13_AnErrorOnTheUiThreadIsReportedAndTheProgramKeepsRunning()
         AppSettings.SetServerUrl(Server.Url)
+        Dim failing = False
         Dim report As String = Nothing
         Dim user As New Timer With {.Interval = 100, .Enabled = True}
         AddHandler user.Tick,
             Sub()
                 Dim main = Application.OpenForms.OfType(Of MainForm)().FirstOrDefault()
-                Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot main)
                 If main Is Nothing Then Return
-                If report Is Nothing AndAlso box Is Nothing Then
+                Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot main)
+                If Not failing Then
                     ' The window's next paint fails once.
+                    failing = True
                     AddHandler main.Paint, Sub() If report Is Nothing Then Throw New InvalidOperationException("Testfel")
                     main.Invalidate()
                 ElseIf box IsNot Nothing Then
                     report = Field(Of String)(box, "msgbox_text")
                     box.Close()
-                Else
-                    Tray(main).ContextMenuStrip.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Avsluta").PerformClick()
+                ElseIf report IsNot Nothing Then
+                    TrayItem(main, "Avsluta").PerformClick()
                 End If
             End Sub
 

@@ -77,6 +77,10 @@ Public MustInherit Class UserStateTest
         Return Field(Of NotifyIcon)(form, "TrayIcon")
     End Function
 
+    Protected Shared Function TrayItem(form As MainForm, text As String) As ToolStripMenuItem
+        Return Tray(form).ContextMenuStrip.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = text)
+    End Function
+
     Protected Shared Function Page(form As MainForm) As CoreWebView2
         Return Field(Of WebView2)(form, "WebView").CoreWebView2
     End Function

@@ -1,10 +1,6 @@
 Public Class TrayTests
     Inherits UserStateTest
 
-    Private Shared Function TrayItem(form As MainForm, text As String) As ToolStripMenuItem
-        Return Tray(form).ContextMenuStrip.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = text)
-    End Function
-
     <Fact>
     Public Sub Job3_OpenBringsTheHiddenWindowBackRestored()
         Dim form = ShowMainForm()
