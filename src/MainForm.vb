@@ -262,7 +262,7 @@ Public Class MainForm
         ' InputBox returns an empty string on Cancel, so cancelling keeps the current address.
         If Not String.IsNullOrWhiteSpace(result) Then
             AppSettings.SetServerUrl(result)
-            ' Depends on CoreWebView2, which exists only after MainForm_Load has finished setup.
+            ' Before MainForm_Load finishes setup this only saves the address, which Load then opens.
             NavigateToLogin()
             TrayOpen_Click(sender, e)
         End If
@@ -306,17 +306,26 @@ Public Class MainForm
         Dim baseUrl = AppSettings.GetServerUrl()
         ' The login path is appended as is, so a server address ending in "/" gives a double
         ' slash.
-        WebView.CoreWebView2.Navigate(baseUrl & "/Pages/Agent/Login.aspx")
+        WebView.CoreWebView2?.Navigate(baseUrl & "/Pages/Agent/Login.aspx")
     End Sub
 
     ''' <summary>
-    ''' Microphone and camera are granted without a prompt. Other permission kinds keep their
-    ''' default state.
+    ''' True when the address is on the configured server: the same scheme, host and port.
+    ''' </summary>
+    Private Function IsServerAddress(address As String) As Boolean
+        Dim page As Uri = Nothing, server As Uri = Nothing
+        Return Uri.TryCreate(address, UriKind.Absolute, page) AndAlso Uri.TryCreate(AppSettings.GetServerUrl(), UriKind.Absolute, server) AndAlso
+            Uri.Compare(page, server, UriComponents.SchemeAndServer, UriFormat.Unescaped, StringComparison.OrdinalIgnoreCase) = 0
+    End Function
+
+    ''' <summary>
+    ''' Microphone and camera are granted without a prompt to the server's own pages. Other sites and
+    ''' permission kinds keep their default state.
     ''' </summary>
     Private Sub CoreWebView2_PermissionRequested(sender As Object, e As CoreWebView2PermissionRequestedEventArgs)
         Select Case e.PermissionKind
             Case CoreWebView2PermissionKind.Microphone, CoreWebView2PermissionKind.Camera
-                e.State = CoreWebView2PermissionState.Allow
+                If IsServerAddress(e.Uri) Then e.State = CoreWebView2PermissionState.Allow
         End Select
     End Sub
 
@@ -335,9 +344,10 @@ Public Class MainForm
 
         LogDebug("WebMessageReceived: " & msg)
 
-        ' The payload after this prefix is the peer id handed to the remote-help tool.
+        ' The payload after this prefix is the peer id handed to the remote-help tool. Only the
+        ' server's own pages may start it.
         If msg.StartsWith("fjarrhjalpConnect:") Then
-            LaunchFjarrhjalp(msg.Substring("fjarrhjalpConnect:".Length))
+            If IsServerAddress(e.Source) Then LaunchFjarrhjalp(msg.Substring("fjarrhjalpConnect:".Length))
             Return
         End If
 

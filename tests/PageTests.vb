@@ -13,6 +13,12 @@ Public Class PageTests
         File.Copy(built, Path.Combine(toolFolder, "RemoteDesktop.exe"))
         Dim log = Path.Combine(toolFolder, "RemoteDesktop.log")
         Page(form).PostWebMessageFromPage("fjarrhjalpConnect:no digits")
+        ' A page of another site, reached for example through a link in a chat, starts nothing.
+        Using otherSite As New PageServer()
+            Page(form).Navigate(otherSite.Url & "/chat-link")
+            Page(form).PostWebMessageFromPage("fjarrhjalpConnect:555")
+        End Using
+        Page(form).Navigate(Server.Url & "/Pages/Agent/Login.aspx")
         Page(form).PostWebMessageFromPage("fjarrhjalpConnect:123 456-789")
         WaitUntil(Function() File.Exists(log))
         Threading.Thread.Sleep(500)
@@ -38,12 +44,17 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub Job11_MicrophoneAndCameraAreAllowedOtherKindsKeepTheirDefault()
+    Public Sub Job11_MicrophoneAndCameraAreAllowedToTheServerOtherKindsAndSitesKeepTheDefault()
         Dim page = PageTests.Page(ShowMainForm())
         Assert.Equal(CoreWebView2PermissionState.Allow, page.RequestPermissionFromPage(CoreWebView2PermissionKind.Microphone))
         Assert.Equal(CoreWebView2PermissionState.Allow, page.RequestPermissionFromPage(CoreWebView2PermissionKind.Camera))
         ' 3 is a kind other than these two.
         Assert.Equal(CoreWebView2PermissionState.Default, page.RequestPermissionFromPage(CType(3, CoreWebView2PermissionKind)))
+        ' Another site keeps the default for these too.
+        Using otherSite As New PageServer()
+            page.Navigate(otherSite.Url & "/chat-link")
+            Assert.Equal(CoreWebView2PermissionState.Default, page.RequestPermissionFromPage(CoreWebView2PermissionKind.Camera))
+        End Using
     End Sub
 
     <Fact>

@@ -61,19 +61,23 @@ Namespace Microsoft.Web.WebView2.Core
     Public Class CoreWebView2PermissionRequestedEventArgs
         Inherits EventArgs
         Public ReadOnly Property PermissionKind As CoreWebView2PermissionKind
+        Public ReadOnly Property Uri As String
         Public Property State As CoreWebView2PermissionState
 
-        Friend Sub New(kind As CoreWebView2PermissionKind)
+        Friend Sub New(kind As CoreWebView2PermissionKind, uri As String)
             PermissionKind = kind
+            Me.Uri = uri
         End Sub
     End Class
 
     Public Class CoreWebView2WebMessageReceivedEventArgs
         Inherits EventArgs
         Private ReadOnly _message As Object
+        Public ReadOnly Property Source As String
 
-        Friend Sub New(message As Object)
+        Friend Sub New(message As Object, source As String)
             _message = message
+            Me.Source = source
         End Sub
 
         ''' <summary>Throws for a message that is not a string, as the real one does.</summary>
@@ -178,14 +182,14 @@ Namespace Microsoft.Web.WebView2.Core
             Navigate(Source)
         End Sub
 
-        ''' <summary>The page posts a web message: a string, or another object.</summary>
+        ''' <summary>The current page posts a web message: a string, or another object.</summary>
         Public Sub PostWebMessageFromPage(message As Object)
-            RaiseEvent WebMessageReceived(Me, New CoreWebView2WebMessageReceivedEventArgs(message))
+            RaiseEvent WebMessageReceived(Me, New CoreWebView2WebMessageReceivedEventArgs(message, Source))
         End Sub
 
-        ''' <summary>The page asks for a permission; returns the state that the handlers left.</summary>
+        ''' <summary>The current page asks for a permission; returns the state that the handlers left.</summary>
         Public Function RequestPermissionFromPage(kind As CoreWebView2PermissionKind) As CoreWebView2PermissionState
-            Dim args As New CoreWebView2PermissionRequestedEventArgs(kind)
+            Dim args As New CoreWebView2PermissionRequestedEventArgs(kind, Source)
             RaiseEvent PermissionRequested(Me, args)
             Return args.State
         End Function
