@@ -11,7 +11,7 @@ Public Class StartTests
         Assert.Equal("/Pages/Agent/Login.aspx", request.Url.AbsolutePath)
         Assert.EndsWith(" SupportChatAgentDesktop/1.0", request.UserAgent)
         Assert.True(form.Visible)
-        Assert.True(Field(Of NotifyIcon)(form, "TrayIcon").Visible)
+        Assert.True(Tray(form).Visible)
         Assert.True(Directory.Exists(Path.Combine(LocalData, "SupportChatAgent", "WebView2")))
         WaitUntil(Function() Page(form).DocumentTitle = "Page /Pages/Agent/Login.aspx")
     End Sub
