@@ -2,7 +2,7 @@ Public Class PageTests
     Inherits UserStateTest
 
     <Fact>
-    Public Sub Job9_ConnectStartsTheRemoteHelpToolWithTheDigitsOnly()
+    Public Sub ConnectStartsTheRemoteHelpToolWithTheDigitsOnly()
         Dim form = ShowMainForm()
         Page(form).PostWebMessageFromPage("fjarrhjalpConnect:123 456-789")
         Assert.Contains("inte installerad", Tray(form).BalloonTipText)
@@ -26,7 +26,7 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub Job10_AlertsShowTheirPayloadAndOtherMessagesAreDropped()
+    Public Sub AlertsShowTheirPayloadAndOtherMessagesAreDropped()
         Dim form = ShowMainForm()
         For Each prefix In {"newVisitorWaiting:", "newColleagueMessage:", "newIncomingCall:", "newKnock:", "autoAssigned:"}
             Page(form).PostWebMessageFromPage(prefix & "Anna väntar " & prefix)
@@ -44,7 +44,7 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub Job11_MicrophoneAndCameraAreAllowedToTheServerOtherKindsAndSitesKeepTheDefault()
+    Public Sub MicrophoneAndCameraAreAllowedToTheServerOtherKindsAndSitesKeepTheDefault()
         Dim page = PageTests.Page(ShowMainForm())
         Assert.Equal(CoreWebView2PermissionState.Allow, page.RequestPermissionFromPage(CoreWebView2PermissionKind.Microphone))
         Assert.Equal(CoreWebView2PermissionState.Allow, page.RequestPermissionFromPage(CoreWebView2PermissionKind.Camera))
@@ -58,7 +58,7 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub Job12_WindowOpenShowsAPopupOfThatSizeThatFollowsAndClosesWithThePage()
+    Public Sub WindowOpenShowsAPopupOfThatSizeThatFollowsAndClosesWithThePage()
         Dim page = PageTests.Page(ShowMainForm())
         Dim opened = page.OpenWindowFromPage(Server.Url & "/popup", New Size(400, 300))
         WaitUntil(Function() opened.IsCompleted)

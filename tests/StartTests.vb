@@ -4,7 +4,7 @@ Public Class StartTests
     Inherits UserStateTest
 
     <Fact>
-    Public Sub Job1_StartOpensTheSavedServersLoginPageAsTheDesktopClient()
+    Public Sub StartOpensTheSavedServersLoginPageAsTheDesktopClient()
         Dim form = ShowMainForm()
 
         Dim request As Net.HttpListenerRequest = Server.Requests.Single()
@@ -17,7 +17,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub Job2_WithoutTheRuntimeThePromptOpensAndAvslutaEndsIt()
+    Public Sub WithoutTheRuntimeThePromptOpensAndAvslutaEndsIt()
         Dim shownPrompt As WebView2PrereqForm = Nothing
         Dim clicker As New Timer With {.Interval = 100, .Enabled = True}
         AddHandler clicker.Tick,
@@ -61,7 +61,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub Job13_AnErrorOnTheUiThreadIsReportedAndTheProgramKeepsRunning()
+    Public Sub AnErrorOnTheUiThreadIsReportedAndTheProgramKeepsRunning()
         AppSettings.SetServerUrl(Server.Url)
         Dim failing = False
         Dim report As String = Nothing

@@ -2,7 +2,7 @@ Public Class TrayTests
     Inherits UserStateTest
 
     <Fact>
-    Public Sub Job3_OpenBringsTheHiddenWindowBackRestored()
+    Public Sub OpenBringsTheHiddenWindowBackRestored()
         Dim form = ShowMainForm()
         form.WindowState = FormWindowState.Minimized
         WaitUntil(Function() Not form.Visible)
@@ -15,7 +15,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub Job4_ReloadClearsTheCachesAndFetchesThePageAgain()
+    Public Sub ReloadClearsTheCachesAndFetchesThePageAgain()
         Dim form = ShowMainForm()
         Dim userData = Path.Combine(LocalData, "SupportChatAgent", "WebView2")
         WaitUntil(Function() Directory.Exists(Path.Combine(userData, "DiskCache")))
@@ -52,7 +52,7 @@ Public Class TrayTests
     End Function
 
     <Fact>
-    Public Sub Job5_ServerAddressSavesOnOkAndKeepsTheOldOneOnCancelOrEmpty()
+    Public Sub ServerAddressSavesOnOkAndKeepsTheOldOneOnCancelOrEmpty()
         Dim form = ShowMainForm()
         form.Hide()
         Dim other = Server.Url & "/other"
@@ -70,7 +70,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub Job6_AutostartItemTogglesTheRunEntryAndShowsItsRealState()
+    Public Sub AutostartItemTogglesTheRunEntryAndShowsItsRealState()
         Dim form = ShowMainForm()
         Dim menu = Tray(form).ContextMenuStrip
         Dim item = TrayItem(form, "Starta automatiskt med Windows")
@@ -90,7 +90,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub Job7_ExitEndsTheProgramAndRemovesTheTrayIcon()
+    Public Sub ExitEndsTheProgramAndRemovesTheTrayIcon()
         AppSettings.SetServerUrl(Server.Url)
         Dim form As New MainForm()
         AddHandler form.Shown, Sub() TrayItem(form, "Avsluta").PerformClick()
@@ -104,7 +104,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub Job8_CloseAndMinimizeHideToTheTrayWithOneHint()
+    Public Sub CloseAndMinimizeHideToTheTrayWithOneHint()
         Dim form = ShowMainForm()
         Dim hints = 0
         AddHandler Tray(form).BalloonTipShown, Sub() hints += 1
