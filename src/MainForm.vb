@@ -225,7 +225,7 @@ Public Class MainForm
         ''' and bottom edges inside the strip.
         ''' </summary>
         Protected Overrides Sub OnRenderToolStripBorder(e As ToolStripRenderEventArgs)
-            Using pen As New Pen(Color.FromArgb(&H3A, &H3A, &H3A))
+            Using pen As New Pen(ColorTable.MenuBorder)
                 e.Graphics.DrawRectangle(pen, 0, 0, e.ToolStrip.Width - 1, e.ToolStrip.Height - 1)
             End Using
         End Sub
@@ -281,7 +281,7 @@ Public Class MainForm
     Private Sub MainForm_Resize(sender As Object, e As EventArgs)
         If WindowState = FormWindowState.Minimized AndAlso Not _isOpening Then
             ' Hiding removes the window from the taskbar, leaving the tray icon as the way back.
-            [Hide]()
+            Hide()
             If Not _hasShownTrayHint Then
                 _hasShownTrayHint = True
                 TrayIcon.ShowBalloonTip(3000, "Support Chat - Agent", "Appen körs fortfarande i bakgrunden. Dubbelklicka på ikonen för att öppna igen.", ToolTipIcon.Info)
@@ -381,7 +381,7 @@ Public Class MainForm
 
     Private Sub ShowTrayAlert(text As String)
         Try
-            LogDebug("ShowTrayAlert: TrayIcon.Visible=" & CStr(TrayIcon.Visible) & " text=" & text)
+            LogDebug("ShowTrayAlert: TrayIcon.Visible=" & TrayIcon.Visible & " text=" & text)
             TrayIcon.BalloonTipTitle = "Support Chat - Agent"
             ' An empty payload falls back to a generic message.
             TrayIcon.BalloonTipText = If(String.IsNullOrWhiteSpace(text), "Något nytt väntar på dig.", text)
