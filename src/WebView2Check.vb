@@ -1,11 +1,11 @@
 Imports System.Runtime.InteropServices
 Imports Microsoft.Web.WebView2.Core
 
-' The embedded editor uses Microsoft WebView2. Not
+' The main window hosts the portal in Microsoft WebView2. Not
 ' every Windows 10/11 machine ships with the WebView2 Runtime (the Evergreen
 ' runtime is NOT part of the base OS image; it arrives via Windows/Edge
 ' updates). Without the runtime CoreWebView2.InitializeAsync fails
-' and the editor tab is a blank grey panel.
+' and the main window is a blank grey panel.
 '
 ' This module detects a missing runtime and offers to install it once,
 ' instead of silently breaking. The Evergreen Bootstrapper is downloaded
@@ -15,7 +15,7 @@ Friend Module WebView2Check
 
     Friend Const BootstrapperUrl As String = "https://go.microsoft.com/fwlink/p/?LinkId=2124703"
 
-    ''' <summary>True when a WebView2 Runtime is present to host the editor.</summary>
+    ''' <summary>True when a WebView2 Runtime is present to host the portal.</summary>
     Friend Function IsRuntimeInstalled() As Boolean
         Try
             ' Null/empty version => no Evergreen runtime installed.
@@ -29,7 +29,7 @@ Friend Module WebView2Check
 
     ''' <summary>
     ''' Ensure the runtime is available, offering a one-click install if it is
-    ''' not. Returns True when the editor can proceed (already installed, or
+    ''' not. Returns True when the main window can open (already installed, or
     ''' installed successfully).
     ''' </summary>
     Friend Function EnsureRuntime() As Boolean
@@ -40,8 +40,8 @@ Friend Module WebView2Check
             Application.Run(f)
         End Using
         ' The probe is repeated because the form closes both after a successful install and when
-        ' the user picks Avsluta; only the runtime's presence decides whether the editor may
-        ' start.
+        ' the user picks Avsluta; only the runtime's presence decides whether the main window may
+        ' open.
         Return IsRuntimeInstalled()
     End Function
 
