@@ -129,10 +129,10 @@ Friend Class WebView2PrereqForm
             progress.Style = ProgressBarStyle.Marquee
             ' Verifies and runs the EXE on a worker thread so the UI thread
             ' keeps pumping.
-            Dim ec As Integer = Await Task.Run(Function() RunVerified(exe))
+            Dim exitCode As Integer = Await Task.Run(Function() RunVerified(exe))
             progress.Style = ProgressBarStyle.Continuous
 
-            ' Success is decided by the runtime probe, not by the exit code. ec only picks the
+            ' Success is decided by the runtime probe, not by the exit code. exitCode only picks the
             ' error text.
             If WebView2Check.IsRuntimeInstalled() Then
                 Me.Close()
@@ -140,8 +140,8 @@ Friend Class WebView2PrereqForm
                 ' The failure is thrown so it reaches the same Catch as download errors and shows
                 ' the same retry state.
                 Throw New InvalidOperationException(
-                    If(ec = -1, "Filen är inte signerad av Microsoft och körs inte.",
-                       $"Installationen blev inte klar (kod {ec})."))
+                    If(exitCode = -1, "Filen är inte signerad av Microsoft och körs inte.",
+                       $"Installationen blev inte klar (kod {exitCode})."))
             End If
         Catch ex As Exception
             progress.Visible = False
