@@ -102,10 +102,7 @@ Friend Module WebView2Check
             dataHandle = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(WINTRUST_DATA)))
             Marshal.StructureToPtr(trustData, dataHandle, False)
 
-            ' The GUID goes into a local because the API takes it ByRef and the source is a
-            ' ReadOnly field.
-            Dim action As Guid = WINTRUST_ACTION_GENERIC_VERIFY_V2
-            Dim status As Integer = WinVerifyTrust(New IntPtr(-1), action, dataHandle)  ' INVALID_HANDLE_VALUE
+            Dim status As Integer = WinVerifyTrust(New IntPtr(-1), WINTRUST_ACTION_GENERIC_VERIFY_V2, dataHandle)  ' INVALID_HANDLE_VALUE
             ' Only 0 means the signature and chain verified; every other status is rejected here.
             If status <> 0 Then Return False
 
