@@ -51,16 +51,6 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub Autostart_TurnsTheRunEntryOnAndOff()
-        AutostartHelper.SetEnabled(True)
-        Assert.True(AutostartHelper.IsEnabled())
-        Assert.Equal("""" & Application.ExecutablePath & """", Registry.CurrentUser.OpenSubKey(RunKey).GetValue("SupportChatAgent"))
-
-        AutostartHelper.SetEnabled(False)
-        Assert.False(AutostartHelper.IsEnabled())
-    End Sub
-
-    <Fact>
     Public Sub AnErrorOnTheUiThreadIsReportedAndTheProgramKeepsRunning()
         AppSettings.SetServerUrl(Server.Url)
         Dim failing = False

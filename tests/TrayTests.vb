@@ -87,6 +87,7 @@ Public Class TrayTests
 
         item.PerformClick()
         Assert.True(AutostartHelper.IsEnabled())
+        Assert.Equal("""" & Application.ExecutablePath & """", Microsoft.Win32.Registry.CurrentUser.OpenSubKey(RunKey).GetValue("SupportChatAgent"))
     End Sub
 
     <Fact>
